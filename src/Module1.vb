@@ -1,6 +1,6 @@
 ' Reads one pipe-separated argument holding a folder, a period, a return type and a template path.
 ' It copies the template to an output workbook, then writes each return section's CSV rows into
-' the sheet at the same position in the sheet list. Main drives the whole run. ConvertToDt, with
+' its sheet; leading sheets such as ReadMe get none. Main drives the whole run. ConvertToDt, with
 ' removeDoubleQuotes, turns each CSV into a DataTable. GetExcelRangeFromCells, with
 ' SplitStringToInteger, turns a column~row~column~row string into an A1 address for one block
 ' write per sheet. Data starts on the row held in NumberStyle, and the workbook and Excel are
@@ -39,49 +39,49 @@ Module Module1
 
 
             ' Each return type sets the sheet names, the CSV base names, the output file and the
-            ' first data row. The CSV built from RangeFieldName(j) is written to SheetsName(j), so
-            ' the two arrays are paired by index. An unknown type leaves csvOutXL empty, so
+            ' first data row. The CSV built from RangeFieldName(j) goes to the sheet as far from the
+            ' end of SheetsName, so leading sheets such as ReadMe get none. An unknown type leaves csvOutXL empty, so
             ' File.Copy below fails and the run stops.
             If FormType = "GSTR1" Then
                 SheetsName = New String() {"b2b,sez,de", "b2ba", "b2cl", "b2cla", "b2cs", "b2csa", "cdnr", "cdnra", "cdnur", "cdnura", "exp", "expa", "at", "ata", "atadj", "atadja", "exemp", "hsn(b2b)", "hsn(b2c)", "docs"}
                 RangeFieldName = New String() {"B2B", "B2BA", "B2CL", "B2CLA", "B2CS", "B2CSA", "CDNR", "CDNRA", "CDNUR", "CDURA", "EXP", "EXPA", "AT", "ATA", "ATADJ", "AADJA", "EXEMP", "HSN(B2B)", "HSN(B2C)", "DOCS"}
                 ' The GSTR1 output name carries no period, so each GSTR1 run overwrites the same
                 ' file.
-                csvOutXL = BaseFolder & "\GSTR1.xlsx"
+                csvOutXL = Path.Combine(BaseFolder, "GSTR1.xlsx")
                 NumberStyle = 5
             End If
 
             If FormType = "GSTR9" Then
                 SheetsName = New String() {"ReadMe", "Home", "4 Outward", "5 Outward", "6 ITC Availed", "7  ITC Rev", "8 Other ITC", "9 Tax Paid", "10 PY trans ", "14 Differential Tax", "15. Demand and Refunds", "16  Comp DS  Goods", "17 HSN Outward", "18 HSN Inward"}
                 RangeFieldName = New String() {"OUT04", "OUT05", "ITC06", "ITC07", "ITC08", "TPD09", "PYT10", "DIF14", "DEM15", "CMP16", "HSN17", "HSN18"}
-                csvOutXL = BaseFolder & "\GSTR9_" & period.Trim() & ".xlsx"
+                csvOutXL = Path.Combine(BaseFolder, "GSTR9_" & period.Trim() & ".xlsx")
                 NumberStyle = 5
             End If
 
             If FormType = "NORML" Then
                 SheetsName = New String() {"ReadMe", "B2C", "B2B", "EXP", "SEZ", "DE", "REV", "IMPS", "IMPG", "IMPGSEZ", "ECOM"}
                 RangeFieldName = New String() {"B2C", "B2B", "EXP", "SEZ", "DE", "REV", "IMPS", "IMPG", "IMSEZ", "ECOM"}
-                csvOutXL = BaseFolder & "\NORML_" & period.Trim() & ".xlsx"
+                csvOutXL = Path.Combine(BaseFolder, "NORML_" & period.Trim() & ".xlsx")
                 NumberStyle = 5
             End If
 
             If FormType = "SAHAJ" Then
                 SheetsName = New String() {"ReadMe", "B2C", "REV"}
                 RangeFieldName = New String() {"B2C", "REV"}
-                csvOutXL = BaseFolder & "\SAHAJ_" & period.Trim() & ".xlsx"
+                csvOutXL = Path.Combine(BaseFolder, "SAHAJ_" & period.Trim() & ".xlsx")
                 NumberStyle = 5
             End If
 
             If FormType = "SUGAM" Then
                 SheetsName = New String() {"ReadMe", "B2C", "B2B", "REV"}
                 RangeFieldName = New String() {"B2C", "B2B", "REV"}
-                csvOutXL = BaseFolder & "\SUGAM_" & period.Trim() & ".xlsx"
+                csvOutXL = Path.Combine(BaseFolder, "SUGAM_" & period.Trim() & ".xlsx")
                 NumberStyle = 5
             End If
             '-- create full path of csv file from range_name 
             For i = 0 To RangeFieldName.Count - 1
                 ' Each section name maps to a file in the base folder, e.g. B2B gives B2B_x.csv.
-                Dim filePTH As String = BaseFolder & "\" & Trim(RangeFieldName(i)) & "_x.csv"
+                Dim filePTH As String = Path.Combine(BaseFolder, Trim(RangeFieldName(i)) & "_x.csv")
                 CsvFiles.Add(filePTH)
             Next
 
@@ -113,7 +113,7 @@ Module Module1
             Dim emptyData = New Object(1, 1) {}
             For j = 0 To CsvFiles.Count - 1
 
-                Dim shnm = SheetsName(j)
+                Dim shnm = SheetsName(j + SheetsName.Count - CsvFiles.Count)
                 Console.WriteLine(CsvFiles(j))
                 ' A missing CSV yields an empty DataTable, so its sheet is skipped by the row
                 ' check below.
