@@ -85,10 +85,9 @@ Module Module1
                 CsvFiles.Add(filePTH)
             Next
 
-            Dim mxl As New Excel.Application
+            Dim mxl As Excel.Application = Nothing
             Dim mwb As Excel.Workbook = Nothing
             Try
-                mxl = New Excel.Application()
                 mxl = CreateObject("Excel.Application")
                 mxl = mxl
                 ' The template is copied over any existing output (overwrite True), so all writes
@@ -100,11 +99,13 @@ Module Module1
             End Try
             Try
                 ' Any failure to open the copied workbook is reported as a missing Excel
-                ' installation and ends the run.
+                ' installation, quits Excel and ends the run.
                 mwb = mxl.Workbooks.Open(csvOutXL)
                 mwb = mwb
             Catch ex As Exception
                 MsgBox("Microsoft Excel version-7 or above must be installed " & vbCrLf & " ERROR_MESSAGE ( " & ex.Message & " )" & vbCrLf & csvOutXL & vbCrLf & "STACK_TRACE  (" & ex.StackTrace.ToString & " )")
+                mxl.Quit()
+                releaseObject(mxl)
                 Exit Sub
             End Try
 
@@ -294,8 +295,10 @@ Module Module1
     End Sub
     ''' <summary>
     ''' The first line, and any later line with more fields than there are columns, adds columns;
-    ''' with WithHeading those fields become column names and the line is not stored as a row.
-    ''' Fields are split on every separator, and quote characters are only stripped afterwards.
+    ''' with WithHeading the first line's fields become column names and it is not stored as a row,
+    ''' while a later line's extra columns are named from their index, e.g. col3, and it is stored.
+    ''' Fields are split on each separator outside double quotes, and quote characters are only
+    ''' stripped afterwards.
     ''' </summary>
     Public Function ConvertToDt(filename As String, separator As String, Optional WithHeading As Boolean = True) As DataTable
         Dim dt As New DataTable
@@ -305,30 +308,30 @@ Module Module1
                 Dim repl As Boolean = False
                 Using sr As StreamReader = New StreamReader(filename)
                     While sr.EndOfStream = False
+                        Dim line As String = sr.ReadLine()
                         Try
-                            Dim hdata() As String = sr.ReadLine().Split(separator)
+                            Dim hdata() As String = System.Text.RegularExpressions.Regex.Split(line, System.Text.RegularExpressions.Regex.Escape(separator) & "(?=(?:[^""]*""[^""]*"")*[^""]*$)")
                             hdata = removeDoubleQuotes(hdata)
 
                             If hdata.Count > dt.Columns.Count Or dt.Columns.Count = 0 Then
-
+                                istitle = (dt.Columns.Count = 0)
 
                                 For k = dt.Columns.Count To hdata.Count - 1
-                                    If WithHeading = True Then
+                                    If WithHeading = True And istitle Then
                                         dt.Columns.Add(hdata(k))
                                     Else
                                         dt.Columns.Add("col" & k.ToString)
                                     End If
                                 Next
-                                If WithHeading = True Then Continue While
+                                If WithHeading = True And istitle Then Continue While
                             End If
 
                             dt.Rows.Add(hdata.ToArray)
 
                         Catch ex As Exception
                             ' A failing line, e.g. a duplicate column name, shows the error along
-                            ' with the following line, which this ReadLine consumes, so that line
-                            ' is not loaded.
-                            MsgBox("ERROR_MESSAGE ( " & ex.Message & " )" & vbCrLf & vbCrLf & "STACK_TRACE  (" & ex.StackTrace.ToString & " )" & vbCrLf & sr.ReadLine())
+                            ' with that line.
+                            MsgBox("ERROR_MESSAGE ( " & ex.Message & " )" & vbCrLf & vbCrLf & "STACK_TRACE  (" & ex.StackTrace.ToString & " )" & vbCrLf & line)
 
                         End Try
                     End While

@@ -97,16 +97,16 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub ConvertToDtTakesNamesFromTheFirstLineAndStripsQuotes()
+    Sub ConvertToDtTakesNamesFromTheFirstLineKeepsLongerLinesAndStripsQuotes()
         Dim file = Path.GetTempFileName()
-        IO.File.WriteAllText(file, """GSTIN"",Value" & vbLf & """27AAA"",""1""00" & vbLf & "29BBB" & vbLf & "a,b,Rate,Cess" & vbLf & "1,2,3,4")
+        IO.File.WriteAllText(file, """GSTIN"",Value" & vbLf & """27AAA"",""1""00" & vbLf & "29BBB" & vbLf & """Rao, Sons"",1,2,3")
 
         Dim dt = ConvertToDt(file, ",", True)
 
-        Assert.Equal({"GSTIN", "Value", "Rate", "Cess"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal({"GSTIN", "Value", "col2", "col3"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
         Assert.Equal({"27AAA", "100", Nothing, Nothing}, dt.Rows(0).ItemArray.Select(Function(v) TryCast(v, String)))
         Assert.Equal({"29BBB", Nothing, Nothing, Nothing}, dt.Rows(1).ItemArray.Select(Function(v) TryCast(v, String)))
-        Assert.Equal({"1", "2", "3", "4"}, dt.Rows(2).ItemArray.Select(Function(v) TryCast(v, String)))
+        Assert.Equal({"Rao, Sons", "1", "2", "3"}, dt.Rows(2).ItemArray.Select(Function(v) TryCast(v, String)))
         Assert.Equal(3, dt.Rows.Count)
         Assert.Equal(0, ConvertToDt(file & ".missing", ",", True).Rows.Count)
     End Sub
