@@ -310,7 +310,7 @@ Module Module1
                     While sr.EndOfStream = False
                         Dim line As String = sr.ReadLine()
                         Try
-                            Dim hdata() As String = System.Text.RegularExpressions.Regex.Split(line, System.Text.RegularExpressions.Regex.Escape(separator) & "(?=(?:[^""]*""[^""]*"")*[^""]*$)")
+                            Dim hdata() As String = Regex.Split(line, Regex.Escape(separator) & "(?=(?:[^""]*""[^""]*"")*[^""]*$)")
                             hdata = removeDoubleQuotes(hdata)
 
                             If hdata.Count > dt.Columns.Count Or dt.Columns.Count = 0 Then
