@@ -89,7 +89,6 @@ Module Module1
             Dim mwb As Excel.Workbook = Nothing
             Try
                 mxl = CreateObject("Excel.Application")
-                mxl = mxl
                 ' The template is copied over any existing output (overwrite True), so all writes
                 ' go to the copy and the template itself is not opened.
                 File.Copy(XlTemplate, csvOutXL, True)
@@ -101,7 +100,6 @@ Module Module1
                 ' Any failure to open the copied workbook is reported as a missing Excel
                 ' installation, quits Excel and ends the run.
                 mwb = mxl.Workbooks.Open(csvOutXL)
-                mwb = mwb
             Catch ex As Exception
                 MsgBox("Microsoft Excel version-7 or above must be installed " & vbCrLf & " ERROR_MESSAGE ( " & ex.Message & " )" & vbCrLf & csvOutXL & vbCrLf & "STACK_TRACE  (" & ex.StackTrace.ToString & " )")
                 mxl.Quit()
@@ -163,7 +161,6 @@ Module Module1
 
                     mxl.DisplayAlerts = False
 
-                    mws = mws
                     ' Assigning the whole 2-D array to Range.Value fills the block in a single COM
                     ' call.
                     mws.Range(address).Value = emptyData
