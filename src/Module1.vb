@@ -3,7 +3,7 @@
 ' its sheet; leading sheets such as ReadMe get none. Main drives the whole run. ConvertToDt, with
 ' removeDoubleQuotes, turns each CSV into a DataTable. GetExcelRangeFromCells, with
 ' SplitStringToInteger, turns a column~row~column~row string into an A1 address for one block
-' write per sheet. Data starts on the row held in NumberStyle, and the workbook and Excel are
+' write per sheet. Data starts on the row held in FirstDataRow, and the workbook and Excel are
 ' released through releaseObject after saving.
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
@@ -29,7 +29,7 @@ Module Module1
             Dim csvOutXL As String = ""
             Dim SheetsName As String() = New String() {}
             Dim RangeFieldName As String() = New String() {}
-            Dim NumberStyle As Int16 = 0
+            Dim FirstDataRow As Int16 = 0
             Dim period As String = ""
             Dim FormType As String = ""
             Dim XlTemplate As String = ""
@@ -48,35 +48,35 @@ Module Module1
                 ' The GSTR1 output name carries no period, so each GSTR1 run overwrites the same
                 ' file.
                 csvOutXL = Path.Combine(BaseFolder, "GSTR1.xlsx")
-                NumberStyle = 5
+                FirstDataRow = 5
             End If
 
             If FormType = "GSTR9" Then
                 SheetsName = New String() {"ReadMe", "Home", "4 Outward", "5 Outward", "6 ITC Availed", "7  ITC Rev", "8 Other ITC", "9 Tax Paid", "10 PY trans ", "14 Differential Tax", "15. Demand and Refunds", "16  Comp DS  Goods", "17 HSN Outward", "18 HSN Inward"}
                 RangeFieldName = New String() {"OUT04", "OUT05", "ITC06", "ITC07", "ITC08", "TPD09", "PYT10", "DIF14", "DEM15", "CMP16", "HSN17", "HSN18"}
                 csvOutXL = Path.Combine(BaseFolder, "GSTR9_" & period.Trim() & ".xlsx")
-                NumberStyle = 5
+                FirstDataRow = 5
             End If
 
             If FormType = "NORML" Then
                 SheetsName = New String() {"ReadMe", "B2C", "B2B", "EXP", "SEZ", "DE", "REV", "IMPS", "IMPG", "IMPGSEZ", "ECOM"}
                 RangeFieldName = New String() {"B2C", "B2B", "EXP", "SEZ", "DE", "REV", "IMPS", "IMPG", "IMSEZ", "ECOM"}
                 csvOutXL = Path.Combine(BaseFolder, "NORML_" & period.Trim() & ".xlsx")
-                NumberStyle = 5
+                FirstDataRow = 5
             End If
 
             If FormType = "SAHAJ" Then
                 SheetsName = New String() {"ReadMe", "B2C", "REV"}
                 RangeFieldName = New String() {"B2C", "REV"}
                 csvOutXL = Path.Combine(BaseFolder, "SAHAJ_" & period.Trim() & ".xlsx")
-                NumberStyle = 5
+                FirstDataRow = 5
             End If
 
             If FormType = "SUGAM" Then
                 SheetsName = New String() {"ReadMe", "B2C", "B2B", "REV"}
                 RangeFieldName = New String() {"B2C", "B2B", "REV"}
                 csvOutXL = Path.Combine(BaseFolder, "SUGAM_" & period.Trim() & ".xlsx")
-                NumberStyle = 5
+                FirstDataRow = 5
             End If
             '-- create full path of csv file from range_name 
             For i = 0 To RangeFieldName.Count - 1
@@ -129,13 +129,13 @@ Module Module1
 
                     Dim usedRange As String
                     Dim address As String
-                    ' This loop only prints number formats to the console; e.g. with NumberStyle 5
+                    ' This loop only prints number formats to the console; e.g. with FirstDataRow 5
                     ' and 3 rows it reads A5:A7 through M5:M7.
                     If shnm = "b2b,sez,de" Then
                         Dim tCol As String = "A,B,C,D,E,F,G,H,I,J,K,L,M"
                         Dim cols As String() = tCol.Split(",")
                         For jk As Integer = 0 To cols.Count - 1
-                            Dim tsk As String = cols(jk) & NumberStyle.ToString & ":" & cols(jk) & (NumberStyle + RowsCount - 1).ToString
+                            Dim tsk As String = cols(jk) & FirstDataRow.ToString & ":" & cols(jk) & (FirstDataRow + RowsCount - 1).ToString
                             Dim sty As String = mws.Range(tsk).NumberFormat
                             Console.WriteLine(cols(jk) & " " & sty)
                         Next
@@ -154,9 +154,9 @@ Module Module1
                     Next
 
 
-                    ' Column~row~column~row for GetExcelRangeFromCells: with NumberStyle 5, 3 rows
+                    ' Column~row~column~row for GetExcelRangeFromCells: with FirstDataRow 5, 3 rows
                     ' and 4 columns this is 1~5~4~7, giving A5:D7.
-                    usedRange = "1~" & NumberStyle.ToString() & "~" & ColsCount.ToString() & "~" & (NumberStyle + RowsCount - 1).ToString
+                    usedRange = "1~" & FirstDataRow.ToString() & "~" & ColsCount.ToString() & "~" & (FirstDataRow + RowsCount - 1).ToString
                     address = GetExcelRangeFromCells(usedRange)
 
                     mxl.DisplayAlerts = False
