@@ -109,7 +109,7 @@ Module Module1
 
             Dim mws As Excel.Worksheet
 
-            Dim emptyData = New Object(1, 1) {}
+            Dim cellValues = New Object(1, 1) {}
             For j = 0 To CsvFiles.Count - 1
 
                 Dim shnm = SheetsName(j + SheetsName.Count - CsvFiles.Count)
@@ -144,11 +144,11 @@ Module Module1
                     ' ReDim gives upper bounds RowsCount and ColsCount, indexed from zero; DBNull
                     ' fields, such as columns missing from a short CSV line, stay Nothing and land
                     ' as blank cells.
-                    ReDim emptyData(RowsCount, ColsCount)
+                    ReDim cellValues(RowsCount, ColsCount)
                     For r As Integer = 0 To RowsCount - 1
                         For c As Integer = 0 To ColsCount - 1
                             If IsDBNull(dt.Rows(r)(c)) = False Then
-                                emptyData(r, c) = dt.Rows(r)(c)
+                                cellValues(r, c) = dt.Rows(r)(c)
                             End If
                         Next
                     Next
@@ -163,7 +163,7 @@ Module Module1
 
                     ' Assigning the whole 2-D array to Range.Value fills the block in a single COM
                     ' call.
-                    mws.Range(address).Value = emptyData
+                    mws.Range(address).Value = cellValues
 
                 End If
             Next
